@@ -265,6 +265,12 @@ Public Class PayZoneClient
         application("PayzoneClientName") =
             CType(configReader.GetValue("PayzoneClientName", GetType(String)), String)
 
+        application("PayzoneProductId") =
+            CType(configReader.GetValue("PayzoneProductId", GetType(String)), String)
+
+        application("PayzoneClientId") =
+            CType(configReader.GetValue("PayzoneClientId", GetType(String)), String)
+
         ' Prepare the HTTP client which every request uses
         application("PayZoneClient") = CreateClient(payzoneUrl)
     End Sub

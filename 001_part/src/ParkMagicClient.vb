@@ -414,43 +414,6 @@ Partial Public Class ParkMagicClient
     End Sub
 
     ''' <summary>
-    ''' Tries each valid barcode first and returns the first reply that carries at least one parked
-    ''' record. Otherwise it falls back to a plate lookup. Any exception is logged and Nothing is
-    ''' returned, so callers must handle Nothing.
-    ''' </summary>
-    Public Overrides Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
-        Dim response As ParkingPaymentResponse
-        Me.parkingCheckRequest = request
-
-        Try
-            If Me.doBarcodeCheck Then
-                ' With no valid barcodes the loop body never runs, and the plate lookup below is
-                ' the only call.
-                For Each barcode In BarcodeWrapper.GetValidBarcodes(request.RegNumber)
-                    ' The barcode is sent after the prefix "BARCODE " with its trailing space, so
-                    ' barcode 123 goes out as "BARCODE 123".
-                    response = Await InvokeParkMagic("BARCODE " & barcode, request)
-                    ' NoDataFound and APIError replies carry no list, and a success with no parked
-                    ' records carries an empty one. All of these move on to the next barcode, so a
-                    ' barcode's error is never returned, only the plate lookup's result.
-                    If response.responseList IsNot Nothing AndAlso response.responseList.Count > 0 Then
-                        'We found something for the barcode, just return this result.
-                        Return response
-                    End If
-                Next
-                'No valid barcodes, do the reg comparison
-                Return Await InvokeParkMagic(request.RegNumber, request)
-            Else
-                ' The plate number itself is sent as the reference, with no prefix.
-                Return Await InvokeParkMagic(request.RegNumber, request)
-            End If
-        Catch ex As Exception
-            errorHandler.ProcessError(Me.GetType().Name, ex)
-            Return Nothing
-        End Try
-    End Function
-
-    ''' <summary>
     ''' Builds the request body in this order: the root element, the optional location, then
     ''' userReference and wardenID.
     ''' </summary>
@@ -485,8 +448,7 @@ Partial Public Class ParkMagicClient
         'END Include GPS Location with Web Service Call
 
         userReference = req.CreateElement("userReference")
-        ' Either "BARCODE " plus a barcode or the bare plate number, as chosen by
-        ' CheckVehicleAsync.
+        ' The plate number, or the barcode when CheckVehicleAsync retries with it.
         userReference.InnerText = vehicleReference
         rootNode.AppendChild(userReference)
 
@@ -498,8 +460,8 @@ Partial Public Class ParkMagicClient
     End Function
 
     ''' <summary>
-    ''' Maps the reply status to a response code. NoDataFound is used for the two known not-found
-    ''' texts and APIError for any other failure or any exception. Every other case is Success, with
+    ''' Maps the reply status to a response code. NOT_FOUND is used for the two known not-found
+    ''' texts and EXCEPTION for any other failure or any exception. Every other case is OK, with
     ''' the parsed records attached.
     ''' </summary>
     Private Function ProcessResponse(ByVal xmlResponse As String) As ParkingPaymentResponse
@@ -520,7 +482,7 @@ Partial Public Class ParkMagicClient
 
             respDoc.LoadXml(xmlResponse)
             ' If the status node is missing, reading InnerText on Nothing throws. The catch below
-            ' turns that into APIError with the exception message.
+            ' turns that into EXCEPTION with the exception message.
             Dim responseStatus As XmlNode = respDoc.DocumentElement.SelectSingleNode("//root:ParkedUsers/root:status/d2p1:success", nsmgr)
 
             ' searchTerm is used only in log text.
@@ -535,23 +497,23 @@ Partial Public Class ParkMagicClient
                 If responseMessage.InnerText = "No information found. User is not parked in this area." OrElse
                     responseMessage.InnerText = "User not found." Then
                     ' The not-found texts are matched exactly, including case and the final full
-                    ' stop. Any change in that wording turns the reply into an APIError.
+                    ' stop. Any change in that wording turns the reply into an EXCEPTION.
                     errorHandler.BuildLogString("ParkMagic API, no data found for '" & searchTerm & "'")
-                    parkingPaymentsResponse.response_code = ResponseCode.NoDataFound
+                    parkingPaymentsResponse.response_code = ResponseCode.NOT_FOUND
                 Else
                     errorHandler.BuildLogString("ParkMagic API return erorr, " & responseMessage.InnerText)
                     ' No exception object exists here, so the provider's message is passed as the
                     ' error text.
                     errorHandler.ProcessError("ParkMagic", Nothing, responseMessage.InnerText)
-                    parkingPaymentsResponse.response_code = ResponseCode.APIError
+                    parkingPaymentsResponse.response_code = ResponseCode.EXCEPTION
                     parkingPaymentsResponse.response_message = responseMessage.InnerText
                 End If
             Else
                 errorHandler.BuildLogString("ParkMagic API returned data for '" & searchTerm & "'")
 
                 ' If ParseResponseXML throws, for example on a malformed expiry time, the catch
-                ' below overwrites this Success with APIError.
-                parkingPaymentsResponse.response_code = ResponseCode.Success
+                ' below overwrites this OK with EXCEPTION.
+                parkingPaymentsResponse.response_code = ResponseCode.OK
 
                 ' Add response data so it does not need parsing in calling function
                 parkingPaymentsResponse.responseList = ParseResponseXML(xmlResponse)
@@ -560,7 +522,7 @@ Partial Public Class ParkMagicClient
         Catch ex As Exception
             errorHandler.BuildLogString("Error invoking the ParkMagic API: " & ex.ToString)
             errorHandler.ProcessError("ParkMagic", ex, Nothing)
-            parkingPaymentsResponse.response_code = ResponseCode.APIError
+            parkingPaymentsResponse.response_code = ResponseCode.EXCEPTION
             parkingPaymentsResponse.response_message = ex.Message
         End Try
 
@@ -591,7 +553,7 @@ Partial Public Class ParkMagicClient
 
             Dim responseStatus As XmlNode = respDoc.DocumentElement.SelectSingleNode("//root:ParkedUsers/root:status/d2p1:success", nsmgr)
             ' The status is checked again here. A value that is neither "true" nor "false" makes
-            ' ProcessResponse report Success with an empty list.
+            ' ProcessResponse report OK with an empty list.
             If responseStatus.InnerText = "true" Then
                 'Navigate down to any ParkedUserDetail nodes
                 Dim xmlNodes As XmlNodeList = respDoc.SelectNodes("//root:ParkedUsers/root:parked/d2p2:ParkedUserDetails", nsmgr)

@@ -7,7 +7,7 @@ Imports System.Web
 ''' Holds the application state and error handler for a vehicle check. The check is offered as a
 ''' Task and as a Begin/End pair over that same Task.
 ''' </summary>
-Public Class ParkingSystemClient
+Partial Public Class ParkingSystemClient
     Protected application As HttpApplicationState
     Protected errorHandler As IErrorHandler
 
@@ -21,10 +21,6 @@ Public Class ParkingSystemClient
 
     End Sub
 
-
-    Public Overridable Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
-
-    End Function
 
     Public Overridable Function BeginCheckVehicle(request As ParkingCheckRequest, ac As AsyncCallback, state As Object) As IAsyncResult
         ' Lets callers using the IAsyncResult pattern drive the Task-based check, passing ac and

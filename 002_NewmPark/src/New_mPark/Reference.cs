@@ -256,4 +256,27 @@ namespace New_mPark
             }
         }
     }
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    public delegate void getVirtualPermitByPlateNumberCompletedEventHandler(object sender, getVirtualPermitByPlateNumberCompletedEventArgs e);
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class getVirtualPermitByPlateNumberCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal getVirtualPermitByPlateNumberCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public virtualPermitObject[] Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((virtualPermitObject[])(this.results[0]));
+            }
+        }
+    }
 }

@@ -325,4 +325,27 @@ namespace getPermitData
             }
         }
     }
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    public delegate void HHGetPermitByRegCompletedEventHandler(object sender, HHGetPermitByRegCompletedEventArgs e);
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class HHGetPermitByRegCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal HHGetPermitByRegCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public HHGetPermitByRegResponse Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((HHGetPermitByRegResponse)(this.results[0]));
+            }
+        }
+    }
 }

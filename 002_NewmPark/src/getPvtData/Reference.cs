@@ -336,4 +336,27 @@ namespace getPvtData
             }
         }
     }
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    public delegate void HHgetPVTsByRegCompletedEventHandler(object sender, HHgetPVTsByRegCompletedEventArgs e);
+
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class HHgetPVTsByRegCompletedEventArgs : System.ComponentModel.AsyncCompletedEventArgs {
+        
+        private object[] results;
+        
+        internal HHgetPVTsByRegCompletedEventArgs(object[] results, System.Exception exception, bool cancelled, object userState) : 
+                base(exception, cancelled, userState) {
+            this.results = results;
+        }
+        
+        public HHGetPVTsResponse Result {
+            get {
+                this.RaiseExceptionIfNecessary();
+                return ((HHGetPVTsResponse)(this.results[0]));
+            }
+        }
+    }
 }
