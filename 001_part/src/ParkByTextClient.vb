@@ -24,7 +24,47 @@ Public Class ParkByTextClient
     ''' <returns></returns>
     Public Overrides Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
 
-        Return New ParkingPaymentResponse With {.response_code = CType(ResponseCode.NOT_FOUND, String), .responseList = New List(Of List(Of SqlParameter))}
+        Dim client As HttpClient = CType(application("PayByTextClient"), HttpClient)
+        Dim paymentResponse As New ParkingPaymentResponse With {.responseList = New List(Of List(Of SqlParameter))}
+
+        Try
+
+            Dim message As New HttpRequestMessage(HttpMethod.Get, "parkings?carReg=" & Uri.EscapeDataString(request.RegNumber))
+            Dim rawCreds As String = String.Format("{0}:{1}", application("PayByTextUserName"), application("PayByTextPassWord"))
+            message.Headers.Authorization = New AuthenticationHeaderValue("Basic", Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(rawCreds)))
+
+            Dim response As HttpResponseMessage = Await client.SendAsync(message)
+            response.EnsureSuccessStatusCode()
+            Dim parkings As List(Of PayByTextResponse) = Await response.Content.ReadAsAsync(Of List(Of PayByTextResponse))()
+
+            For Each parking As PayByTextResponse In parkings
+                Dim row As New List(Of SqlParameter)
+                row.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, parking.carReg))
+                row.Add(AddSqlParameter("@nvStartTime", SqlDbType.DateTime, parking.fromDateTime))
+                row.Add(AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, parking.toDateTime))
+                row.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, parking.locationCode))
+                row.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, "N"))
+                paymentResponse.responseList.Add(row)
+            Next
+
+            If paymentResponse.responseList.Count > 0 Then
+                errorHandler.BuildLogString("PayByText API returned data for '" & request.RegNumber & "'")
+                paymentResponse.response_code = ResponseCode.OK
+            Else
+                errorHandler.BuildLogString("PayByText API, no data found for '" & request.RegNumber & "'")
+                paymentResponse.response_code = ResponseCode.NOT_FOUND
+            End If
+
+        Catch ex As Exception
+
+            errorHandler.BuildLogString("Error invoking the PayByText API: " & ex.ToString())
+            errorHandler.ProcessError("PayByText", ex)
+            paymentResponse.response_code = ResponseCode.EXCEPTION
+            paymentResponse.response_message = ex.Message
+
+        End Try
+
+        Return paymentResponse
 
     End Function
 
