@@ -25,6 +25,8 @@ Public Class TestWS
         request.Locale = Locale
         ' UserID is passed through as the attendant.
         request.Attendant = UserID
+        ' The handheld's clock is not among the arguments; the check is made as of now.
+        request.hhDateTime = DateTime.Now
 
         Return vehicleCheck.CheckVehicleStatus(request)
 
