@@ -5,15 +5,12 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Records what a parking client reports, in place of VehicleCheck.
+''' Takes what a parking client reports, in place of VehicleCheck; the tests read the response.
 ''' </summary>
-Public Class RecordingErrorHandler
+Public Class SilentErrorHandler
     Implements IErrorHandler
 
-    Public ReadOnly Errors As New List(Of String)
-
     Public Sub ProcessError(serviceName As String, Optional exception As Exception = Nothing, Optional reason As String = Nothing) Implements IErrorHandler.ProcessError
-        Errors.Add(serviceName)
     End Sub
 
     Public Sub BuildLogString(message As String) Implements IErrorHandler.BuildLogString
@@ -60,7 +57,7 @@ Module Helpers
         application("decisionLibraryConnString") = ConnectionString
         ParkingClientFactory.ReadParkingClientConfig(clientType, application, New AppSettingsReader())
         If configure IsNot Nothing Then configure(application)
-        Dim client = ParkingClientFactory.GetParkingClient(clientType, application, New RecordingErrorHandler())
+        Dim client = ParkingClientFactory.GetParkingClient(clientType, application, New SilentErrorHandler())
         Dim ar = client.BeginCheckVehicle(request, Nothing, Nothing)
         ar.AsyncWaitHandle.WaitOne(60000)
         Return client.EndCheckVehicle(ar)

@@ -1,7 +1,6 @@
 Imports System.Configuration
 Imports System.Web
 Imports System.Net.Http
-Imports System.Net.Http.Headers
 Imports System.Data.SqlClient
 
 ''' <summary>
@@ -88,9 +87,7 @@ Public Class GoParkitClient
         application("GoParkitEmail") = CType(configReader.GetValue("GoParkitEmail", GetType(String)), String)
         application("GoParkitPassword") = CType(configReader.GetValue("GoParkitPassword", GetType(String)), String)
 
-        Dim client = New HttpClient() With {.BaseAddress = New Uri(url)}
-        client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
-        application("GoParkitClient") = client
+        application("GoParkitClient") = ParkByTextClient.CreateClient(url)
 
     End Sub
 
