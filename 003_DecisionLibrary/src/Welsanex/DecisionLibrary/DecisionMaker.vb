@@ -56,7 +56,8 @@ Public Class DecisionMaker
     Private Sub EvaluateRows(rows As List(Of List(Of SqlParameter)), nodes As List(Of TreeNode))
         For Each row As List(Of SqlParameter) In rows
             If m_RegChecker Is Nothing OrElse m_RegChecker.Validate(row) Then
-                m_RequestParameters = New List(Of SqlParameter)(HhRequest)
+                ' A row's parameter takes the place of the request's of the same name, so each name is passed once.
+                m_RequestParameters = HhRequest.FindAll(Function(p) Not row.Exists(Function(r) r.ParameterName = p.ParameterName))
                 m_RequestParameters.AddRange(row)
                 For Each node As TreeNode In nodes
                     node.Evaluate(Me)
