@@ -27,7 +27,7 @@ Public Class DecisionMakerTests
         Dim decision = maker.Clone()
         decision.HhRequest = New List(Of SqlParameter) From {
             Param("@nvReg", SqlDbType.NVarChar, reg), Param("@intContraventionCode", SqlDbType.Int, 1),
-            Param("@nvLocationName", SqlDbType.NVarChar, "High Street"), Param("@nvLocale", SqlDbType.NVarChar, "en")}
+            Param("@nvLocationName", SqlDbType.NVarChar, "High Street"), Param("@nvLocale", SqlDbType.NVarChar, "en"), Param("@dtHHDateTime", SqlDbType.DateTime, New DateTime(2026, 12, 16, 9, 30, 0))}
         decision.WsPermits = Enumerable.Range(1, permits).Select(Function(i) New List(Of SqlParameter) From {Param("@nvPermitNumber", SqlDbType.NVarChar, "P" & i)}).ToList()
         decision.WsPVTs = Enumerable.Range(1, pvts).Select(Function(i) New List(Of SqlParameter) From {Param("@nvPvtNumber", SqlDbType.NVarChar, "V" & i)}).ToList()
         decision.WsPayments = paymentPlates.Select(Function(p) New List(Of SqlParameter) From {
@@ -73,7 +73,7 @@ Public Class DecisionMakerTests
     Public Sub DetailedInfoIsFormattedInArabicForALocaleOtherThanEnglish()
         Dim maker = BuildRules("<DecisionRules><Payments><ResultNode name=""Payment"" storedProcedure=""GTKT_SP_GetDecision"" operation=""Payment"" /></Payments></DecisionRules>")
         Dim decision = maker.Clone()
-        decision.HhRequest = New List(Of SqlParameter) From {Param("@nvLocale", SqlDbType.NVarChar, "ar")}
+        decision.HhRequest = New List(Of SqlParameter) From {Param("@nvLocale", SqlDbType.NVarChar, "ar"), Param("@dtHHDateTime", SqlDbType.DateTime, New DateTime(2026, 12, 16, 9, 30, 0))}
         decision.WsPayments = New List(Of List(Of SqlParameter)) From {New List(Of SqlParameter) From {
             Param("@nvZoneName", SqlDbType.NVarChar, "Zone A"), Param("@nvExpiryTime", SqlDbType.DateTime, New DateTime(2026, 12, 16, 18, 0, 0))}}
 

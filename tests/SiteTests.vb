@@ -19,11 +19,11 @@ Public Class SiteTests
         Return XDocument.Parse(response.Content.ReadAsStringAsync().Result).Descendants().First(Function(e) e.Name.LocalName = method & "Response").Elements().First()
     End Function
 
-    Private Shared Function CheckVehicle(plate As String, Optional attendant As Integer = 7, Optional locale As String = "en") As XElement
+    Private Shared Function CheckVehicle(plate As String, Optional attendant As Integer = 7, Optional locale As String = "en", Optional time As String = "2026-12-16T09:30:00") As XElement
         Return Soap("VehicleCheck.asmx", "http://gticket.example/", "CheckVehicleStatus",
             $"<CheckVehicleStatusRequest><plateNumber>{plate}</plateNumber><plateCountryID>1</plateCountryID><plateCategoryID>1</plateCategoryID>" &
             $"<contraventionCode>1</contraventionCode><locationID>12</locationID><attendantID>{attendant}</attendantID><locale>{locale}</locale>" &
-            "<organisationID>1</organisationID><DateTime>2026-12-16T09:30:00</DateTime></CheckVehicleStatusRequest>")
+            $"<organisationID>1</organisationID><DateTime>{time}</DateTime></CheckVehicleStatusRequest>")
     End Function
 
     Private Shared Function Field(answer As XElement, name As String) As String
@@ -43,6 +43,12 @@ Public Class SiteTests
         Dim paid = CheckVehicle("PM123")
         Assert.Equal("false", Field(paid, "issueTicket"))
         Assert.Equal("Paid parking", Field(paid, "summaryInfo"))
+
+        ' Past the permit's and the payment's expiry, the contravention decides.
+        For Each expired In {CheckVehicle("PERMIT1", time:="2028-01-01T09:30:00"), CheckVehicle("PM123", time:="2028-01-01T09:30:00")}
+            Assert.Equal("Issue PVT", Field(expired, "actionToTake"))
+            Assert.Equal("No valid permit or payment", Field(expired, "summaryInfo"))
+        Next
 
         Dim unknown = CheckVehicle("UNKNOWN")
         Assert.Equal("true", Field(unknown, "issueTicket"))

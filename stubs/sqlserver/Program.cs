@@ -1,8 +1,10 @@
 // Stand-in for SQL Server (not the real product): a small TDS server on 127.0.0.1:1433 that speaks
 // the subset Mono's managed SqlClient uses. PRELOGIN is answered with encryption not supported,
-// LOGIN7 with LOGINACK, and RPC calls of stored procedures with a result set read from
+// LOGIN7 with LOGINACK, and RPC calls of stored procedures (by name) with a result set read from
 // procedures.json: a row is returned when each of its fields named like a call parameter (without
-// @) equals that parameter's value. Column types: BIT, INT, FLOAT, DATETIME, NVARCHAR.
+// @) equals that parameter's value, and each field named like `a<=b` (two call parameters, without
+// @) holds true when a is a time no later than b, false otherwise. A call that supplies a parameter
+// more than once is refused with an error, as SQL Server does. Column types: BIT, INT, NVARCHAR.
 using System.Globalization;
 using System.Net;
 using System.Net.Sockets;
@@ -129,17 +131,23 @@ class TdsSession(TcpClient client, string dataFile)
     {
         var r = new TdsReader(payload);
         r.Skip((int)r.UInt32() - 4); // ALL_HEADERS
-        int nameLength = r.UInt16();
-        string procedure = nameLength == 0xFFFF ? "#" + r.UInt16() : r.Unicode(nameLength);
+        string procedure = r.Unicode(r.UInt16());
         r.UInt16(); // option flags
         var parameters = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        string duplicate = null;
         while (!r.End)
         {
             string name = r.Unicode(r.Byte());
             r.Byte(); // status flags
-            parameters[name.TrimStart('@')] = r.TypedValue();
+            if (!parameters.TryAdd(name.TrimStart('@'), r.TypedValue())) duplicate ??= name;
         }
         var w = new TdsWriter();
+        if (duplicate != null)
+        {
+            w.Error(8143, $"Parameter '{duplicate}' was supplied multiple times.", procedure);
+            w.Write(Done(0xFE, 0x0002, 0));
+            return w.ToArray();
+        }
         using var data = JsonDocument.Parse(File.ReadAllText(dataFile));
         if (!data.RootElement.TryGetProperty(procedure, out var proc))
         {
@@ -150,7 +158,9 @@ class TdsSession(TcpClient client, string dataFile)
         var columns = proc.GetProperty("columns").EnumerateArray()
             .Select(c => (Name: c[0].GetString(), Type: c[1].GetString())).ToList();
         var rows = proc.GetProperty("rows").EnumerateArray().Where(row => row.EnumerateObject()
-            .All(f => !parameters.TryGetValue(f.Name, out var v) || Matches(f.Value, v))).ToList();
+            .All(f => f.Name.Split("<=") is [var a, var b]
+                ? (parameters.GetValueOrDefault(a) is DateTime x && parameters.GetValueOrDefault(b) is DateTime y && x <= y) == f.Value.GetBoolean()
+                : !parameters.TryGetValue(f.Name, out var v) || Matches(f.Value, v))).ToList();
         w.ColumnMetadata(columns);
         foreach (var row in rows) w.Row(columns, row);
         w.Write(Done(0xFF, 0x0011, rows.Count));
@@ -194,7 +204,7 @@ class TdsReader(byte[] data)
     byte[] Bytes(int n) { var b = data[pos..(pos + n)]; pos += n; return b; }
 
     // Reads a parameter's TYPE_INFO and value: INTN, BITN, FLTN, DATETIMN, DECIMALN/NUMERICN,
-    // NVARCHAR/NCHAR (also as PLP) and VARCHAR/CHAR.
+    // NVARCHAR/NCHAR.
     public object TypedValue()
     {
         byte type = Byte();
@@ -227,21 +237,12 @@ class TdsReader(byte[] data)
                 var value = (decimal)magnitude / (decimal)Math.Pow(10, scale);
                 return positive ? value : -value;
             }
-            case 0xE7: case 0xEF: case 0xA7: case 0xAF:
+            case 0xE7: case 0xEF:
             {
-                int max = UInt16();
+                UInt16(); // max length
                 Skip(5); // collation
-                var encoding = type is 0xE7 or 0xEF ? Encoding.Unicode : Encoding.Latin1;
-                if (max != 0xFFFF)
-                {
-                    int length = UInt16();
-                    return length == 0xFFFF ? null : encoding.GetString(Bytes(length));
-                }
-                ulong total = BitConverter.ToUInt64(Bytes(8));
-                if (total == ulong.MaxValue) return null;
-                var text = new MemoryStream();
-                for (uint chunk; (chunk = UInt32()) != 0;) text.Write(Bytes((int)chunk));
-                return encoding.GetString(text.ToArray());
+                int length = UInt16();
+                return length == 0xFFFF ? null : Encoding.Unicode.GetString(Bytes(length));
             }
             default:
                 throw new NotSupportedException($"TDS type 0x{type:X2} is not supported by the stand-in");
@@ -285,8 +286,6 @@ class TdsWriter : MemoryStream
             {
                 case "BIT": Write([0x68, 1]); break;
                 case "INT": Write([0x26, 4]); break;
-                case "FLOAT": Write([0x6D, 8]); break;
-                case "DATETIME": Write([0x6F, 8]); break;
                 case "NVARCHAR": Write([0xE7, 0x40, 0x1F, 0x09, 0x04, 0xD0, 0x00, 0x34]); break;
                 default: throw new NotSupportedException($"column type {type}");
             }
@@ -313,14 +312,6 @@ class TdsWriter : MemoryStream
             {
                 case "BIT": Write([1, (byte)(v.ValueKind == JsonValueKind.True || (v.ValueKind == JsonValueKind.Number && v.GetInt32() != 0) ? 1 : 0)]); break;
                 case "INT": WriteByte(4); Write(BitConverter.GetBytes(v.GetInt32())); break;
-                case "FLOAT": WriteByte(8); Write(BitConverter.GetBytes(v.GetDouble())); break;
-                case "DATETIME":
-                    var time = DateTime.Parse(v.GetString(), CultureInfo.InvariantCulture);
-                    var since = time - new DateTime(1900, 1, 1);
-                    WriteByte(8);
-                    Write(BitConverter.GetBytes(since.Days));
-                    Write(BitConverter.GetBytes((uint)Math.Round((since - TimeSpan.FromDays(since.Days)).TotalMilliseconds * 0.3)));
-                    break;
             }
         }
     }
