@@ -1,7 +1,8 @@
 <%@ WebHandler Language="C#" Class="GoParkit" %>
 // Stand-in for the GoParkit API (routed here by nginx as GoParkit.ashx?op=...): op=login takes the
 // account's email and password and gives a session; op=parkingtickets/search gives that session
-// the plate's tickets from App_Data/goparkit.xml (only valid ones when validTicketsOnly is set).
+// the plate's tickets from App_Data/goparkit.xml (when validTicketsOnly is set, only those whose
+// utcStart plus duration minutes is still ahead of the current UTC time).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -40,7 +41,7 @@ public class GoParkit : IHttpHandler
             bool validOnly = (bool)body["validTicketsOnly"];
             var items = data.Elements("ticket")
                 .Where(t => string.Equals((string)t.Attribute("plate"), (string)body["registrationNumber"], StringComparison.OrdinalIgnoreCase)
-                    && (!validOnly || (bool)t.Attribute("valid")))
+                    && (!validOnly || ((DateTime)t.Attribute("utcStart")).AddMinutes((int)t.Attribute("duration")) > DateTime.UtcNow))
                 .Select(t => new
                 {
                     id = (int)t.Attribute("id"),
