@@ -142,19 +142,16 @@ class TdsSession(TcpClient client, string dataFile)
             if (!parameters.TryAdd(name.TrimStart('@'), r.TypedValue())) duplicate ??= name;
         }
         var w = new TdsWriter();
-        if (duplicate != null)
+        byte[] Refuse(int number, string message)
         {
-            w.Error(8143, $"Parameter '{duplicate}' was supplied multiple times.", procedure);
+            w.Error(number, message, procedure);
             w.Write(Done(0xFE, 0x0002, 0));
             return w.ToArray();
         }
+        if (duplicate != null) return Refuse(8143, $"Parameter '{duplicate}' was supplied multiple times.");
         using var data = JsonDocument.Parse(File.ReadAllText(dataFile));
         if (!data.RootElement.TryGetProperty(procedure, out var proc))
-        {
-            w.Error(2812, $"Could not find stored procedure '{procedure}'.", procedure);
-            w.Write(Done(0xFE, 0x0002, 0));
-            return w.ToArray();
-        }
+            return Refuse(2812, $"Could not find stored procedure '{procedure}'.");
         var columns = proc.GetProperty("columns").EnumerateArray()
             .Select(c => (Name: c[0].GetString(), Type: c[1].GetString())).ToList();
         var rows = proc.GetProperty("rows").EnumerateArray().Where(row => row.EnumerateObject()
