@@ -31,7 +31,7 @@ Public Class DecisionMakerTests
         decision.WsPermits = Enumerable.Range(1, permits).Select(Function(i) New List(Of SqlParameter) From {Param("@nvPermitNumber", SqlDbType.NVarChar, "P" & i)}).ToList()
         decision.WsPVTs = Enumerable.Range(1, pvts).Select(Function(i) New List(Of SqlParameter) From {Param("@nvPvtNumber", SqlDbType.NVarChar, "V" & i)}).ToList()
         decision.WsPayments = paymentPlates.Select(Function(p) New List(Of SqlParameter) From {
-            Param("@nvPlateNumber", SqlDbType.NVarChar, p), Param("@nvZoneName", SqlDbType.NVarChar, "Zone A"),
+            Param("@nvPlateNumber", SqlDbType.NVarChar, p), Param("@nvZoneName", SqlDbType.VarChar, "Zone A"),
             Param("@nvExpiryTime", SqlDbType.DateTime, New DateTime(2026, 12, 16, 18, 0, 0))}).ToList()
         Return decision.Evaluate()
     End Function
@@ -67,6 +67,11 @@ Public Class DecisionMakerTests
         Assert.False(result.validPayment)
         Assert.Equal("Issue PVT", result.actionToTake)
         Assert.Equal("Vehicle AB12 at High Street: no permit or payment found." & vbCrLf & "Observe for 5 minutes.", result.detailedInfo)
+
+        ' Each evaluation gives its connection back, so with a pool of one the next still gets it.
+        maker.ConnectionString &= ";Max Pool Size=1;Connect Timeout=5"
+        Evaluate(maker, "AB12", 0, 0)
+        Assert.Equal(1, Evaluate(maker, "AB12", 0, 0).contraventionCode)
     End Sub
 
     <Fact>
@@ -84,15 +89,14 @@ Public Class DecisionMakerTests
     End Sub
 
     <Fact>
-    Public Sub AProcedureWithoutARowGivesTheNoContraventionFallback()
-        Dim maker = BuildRules("<DecisionRules><Request>" & Fixed("Contravention", 10, False) &
-                               "<ResultNode name=""Missing"" storedProcedure=""GTKT_SP_GetDecision"" operation=""NoSuchOperation"" /></Request></DecisionRules>")
+    Public Sub AProcedureWithoutARowGivesTheNoContraventionFallbackOnlyWhenNothingElseDecides()
+        Dim missing = "<ResultNode name=""Missing"" storedProcedure=""GTKT_SP_GetDecision"" operation=""NoSuchOperation"" />"
 
-        Dim result = Evaluate(maker, "AB12", 0, 0)
+        Dim result = Evaluate(BuildRules("<DecisionRules><Request>" & missing & "</Request></DecisionRules>"), "AB12", 0, 0)
 
-        Assert.Equal(999, result.priority)
         Assert.Equal("Don't Issue PVT", result.actionToTake)
         Assert.Equal("ERROR: No contravention returned by SP", result.summaryInfo)
+        Assert.Equal("Contravention", Evaluate(BuildRules("<DecisionRules><Request>" & Fixed("Contravention", 10, False) & missing & "</Request></DecisionRules>"), "AB12", 0, 0).actionToTake)
     End Sub
 
 End Class

@@ -4,7 +4,7 @@ Imports System.Xml.Serialization
 ''' XmlSerializer needs each of these classes to stay public with a parameterless constructor, so
 ''' adding a constructor with arguments also needs an explicit empty one.
 ''' </summary>
-Module TempDefinitions
+Public Module TempDefinitions
 
     <XmlRoot("PVT")>
     Public Class PVT

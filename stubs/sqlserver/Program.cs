@@ -201,7 +201,7 @@ class TdsReader(byte[] data)
     byte[] Bytes(int n) { var b = data[pos..(pos + n)]; pos += n; return b; }
 
     // Reads a parameter's TYPE_INFO and value: INTN, BITN, FLTN, DATETIMN, DECIMALN/NUMERICN,
-    // NVARCHAR/NCHAR.
+    // NVARCHAR/NCHAR, VARCHAR/CHAR.
     public object TypedValue()
     {
         byte type = Byte();
@@ -234,12 +234,12 @@ class TdsReader(byte[] data)
                 var value = (decimal)magnitude / (decimal)Math.Pow(10, scale);
                 return positive ? value : -value;
             }
-            case 0xE7: case 0xEF:
+            case 0xE7: case 0xEF: case 0xA7: case 0xAF:
             {
                 UInt16(); // max length
                 Skip(5); // collation
                 int length = UInt16();
-                return length == 0xFFFF ? null : Encoding.Unicode.GetString(Bytes(length));
+                return length == 0xFFFF ? null : (type > 0xB0 ? Encoding.Unicode : Encoding.Latin1).GetString(Bytes(length));
             }
             default:
                 throw new NotSupportedException($"TDS type 0x{type:X2} is not supported by the stand-in");

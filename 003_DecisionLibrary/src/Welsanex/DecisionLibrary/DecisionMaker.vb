@@ -39,7 +39,8 @@ Public Class DecisionMaker
     ''' accepts. The saved result with the highest priority is returned.
     ''' </summary>
     Public Function Evaluate() As DecisionResult
-        m_SavedResult = New DecisionResult
+        ' Starts below every priority, so that any node's result is kept.
+        m_SavedResult = New DecisionResult With {.priority = Integer.MinValue}
         m_RequestParameters = HhRequest
         If m_RegChecker IsNot Nothing Then m_RegChecker.UpdateRequestValues(Me)
 

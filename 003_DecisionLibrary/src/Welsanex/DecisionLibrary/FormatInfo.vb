@@ -35,7 +35,8 @@ Public Class FormatInfo
 
         If ixColon <> -1 Then
             format = str.Substring(ixColon + 1, str.Length - ixColon - 1)
-            If ixComma <> -1 Then
+            ' A comma after the colon belongs to the format, as in "Amount:#,##0".
+            If ixComma <> -1 And ixComma < ixColon Then
                 alignment = str.Substring(ixComma + 1, ixColon - ixComma - 1)
                 name = str.Substring(0, ixComma).ToUpper
             Else

@@ -73,60 +73,61 @@ Public Class ResultNode
         Dim [paramArray](params.Count - 1) As SqlParameter
         [paramArray] = params.ToArray
 
-        Dim reader As SqlDataReader = Global.DecisionLibrary.gTicket.DAL.SqlHelper.ExecuteReader(context.ConnectionString, m_StoredProcedureName, [paramArray])
+        Using reader As SqlDataReader = Global.DecisionLibrary.gTicket.DAL.SqlHelper.ExecuteReader(context.ConnectionString, m_StoredProcedureName, [paramArray])
 
-        Dim fieldName As String
-        Dim observedParam As SqlParameter
+            Dim fieldName As String
+            Dim observedParam As SqlParameter
 
-        Dim result As New DecisionResult
-
-
-        ' Only the first row is read.
-        If reader.HasRows() Then
-            reader.Read()
-            For i As Integer = 0 To reader.FieldCount - 1
-                fieldName = reader.GetName(i)
-                Select Case fieldName
-                    Case "ValidPayment"
-                        result.validPayment = reader.GetBoolean(i)
-                    Case "ContraventionId"
-                        result.contraventionCode = reader.GetInt32(i)
-                    Case "ObservationTime"
-                        result.observedMinutes = reader.GetInt32(i)
-                    Case "ContraventionPriority"
-                        result.priority = reader.GetInt32(i)
-                    Case "SummaryInfo"
-                        result.summaryInfo = reader.GetString(i)
-                    Case "ActionToTake"
-                        result.actionToTake = reader.GetString(i)
-                    Case "DetailedInfo"
-                        If IsDBNull(reader(i)) Then
-                            result.detailedInfo = ""
-                        Else
-                            result.detailedInfo = StringParameterProcessing.FormatDetailedInfo(reader(i), params, context.Locale, Me.NodeName)
-                        End If
-                    ' Unknown columns become parameters for later DetailedInfo formatting. Columns
-                    ' are handled in order, so they are only visible if they come before
-                    ' DetailedInfo.
-                    Case Else
-                        observedParam = New SqlParameter(fieldName, reader.GetFieldType(i))
-                        observedParam.Value = reader(i)
-                        params.Add(observedParam)
-                End Select
-            Next
-        Else
-            ' No row means a fallback result that tells the caller not to issue.
-            result.validPayment = False
-            result.summaryInfo = "ERROR: No contravention returned by SP"
-            result.actionToTake = "Don't Issue PVT"
-            result.detailedInfo = $"Call to SP {m_StoredProcedureName}, Operation {Operation} failed. Probably a parameter naming error."
-            result.contraventionCode = 0
-            result.observedMinutes = 0
-            result.priority = 999 'So that this default response is returned only if there is no other response, whichever parent node it comes from, as all responses have a priority below this.
-        End If
+            Dim result As New DecisionResult
 
 
-        Return result
+            ' Only the first row is read.
+            If reader.HasRows() Then
+                reader.Read()
+                For i As Integer = 0 To reader.FieldCount - 1
+                    fieldName = reader.GetName(i)
+                    Select Case fieldName
+                        Case "ValidPayment"
+                            result.validPayment = reader.GetBoolean(i)
+                        Case "ContraventionId"
+                            result.contraventionCode = reader.GetInt32(i)
+                        Case "ObservationTime"
+                            result.observedMinutes = reader.GetInt32(i)
+                        Case "ContraventionPriority"
+                            result.priority = reader.GetInt32(i)
+                        Case "SummaryInfo"
+                            result.summaryInfo = reader.GetString(i)
+                        Case "ActionToTake"
+                            result.actionToTake = reader.GetString(i)
+                        Case "DetailedInfo"
+                            If IsDBNull(reader(i)) Then
+                                result.detailedInfo = ""
+                            Else
+                                result.detailedInfo = StringParameterProcessing.FormatDetailedInfo(reader(i), params, context.Locale, Me.NodeName)
+                            End If
+                        ' Unknown columns become parameters for later DetailedInfo formatting. Columns
+                        ' are handled in order, so they are only visible if they come before
+                        ' DetailedInfo.
+                        Case Else
+                            observedParam = New SqlParameter(fieldName, reader.GetFieldType(i))
+                            observedParam.Value = reader(i)
+                            params.Add(observedParam)
+                    End Select
+                Next
+            Else
+                ' No row means a fallback result that tells the caller not to issue.
+                result.validPayment = False
+                result.summaryInfo = "ERROR: No contravention returned by SP"
+                result.actionToTake = "Don't Issue PVT"
+                result.detailedInfo = $"Call to SP {m_StoredProcedureName}, Operation {Operation} failed. Probably a parameter naming error."
+                result.contraventionCode = 0
+                result.observedMinutes = 0
+                result.priority = -1 'So that this default response is returned only if there is no other response, whichever parent node it comes from, as all responses have a priority above this.
+            End If
+
+
+            Return result
+        End Using
 
     End Function
 

@@ -94,7 +94,7 @@ Public Class StringParameterProcessing
             Case SqlDbType.DateTime, SqlDbType.DateTime2
                 obj = DateTime.Parse(par.Value)
             Case SqlDbType.NText, SqlDbType.NVarChar,
-             SqlDbType.NChar, SqlDbType.Char
+             SqlDbType.NChar, SqlDbType.Char, SqlDbType.VarChar, SqlDbType.Text
                 obj = par.Value.ToString
             Case SqlDbType.Money, SqlDbType.Decimal
                 obj = Decimal.Parse(par.Value)
