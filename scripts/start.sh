@@ -43,6 +43,7 @@ $(fastcgi 9001)
         listen 127.0.0.1:8081;
         root $root/stubs/web;
         rewrite ^/paybytext/parkings\$ /PayByText.ashx last;
+        rewrite ^/paymentsource/\$ /PayZone.ashx last;
         rewrite ^/goparkit/(.*)\$ /GoParkit.ashx?op=\$1 last;
 $(fastcgi 9002)
     }

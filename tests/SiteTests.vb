@@ -34,7 +34,15 @@ Public Class SiteTests
     Public Sub CheckVehicleStatusAnswersFromTheDecision()
         Dim permit = CheckVehicle("PERMIT1")
         Assert.Equal("false", Field(permit, "issueTicket"))
-        Assert.Equal("Permit P-1001 (Resident) in zone Zone A", Field(permit, "detailedInfo"))
+        Assert.Equal("Permit P-1001 (Resident) in zone Zone A until 31 December 2027, 23:59, 10 minutes' grace", Field(permit, "detailedInfo"))
+
+        ' Checks at the same moment by an attendant not yet cached all answer from the decision.
+        Net.ServicePointManager.FindServicePoint(New Uri(Site)).ConnectionLimit = 6
+        Dim together(5) As XElement
+        Dim threads = Enumerable.Range(0, 6).Select(Function(i) New Threading.Thread(Sub() together(i) = CheckVehicle("PERMIT1", attendant:=10))).ToList()
+        threads.ForEach(Sub(t) t.Start())
+        threads.ForEach(Sub(t) t.Join())
+        Assert.All(together, Sub(answer) Assert.Equal("Valid permit", Field(answer, "summaryInfo")))
 
         Dim pvt = CheckVehicle("PVT1")
         Assert.Equal("true", Field(pvt, "issueTicket"))

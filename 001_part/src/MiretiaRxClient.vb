@@ -37,16 +37,12 @@ Public Class PayZoneClient
         'Get credentials based on organisation to get correct api url
         Dim payzoneCredentials As PayZoneCredentialsResponse = GetPayZoneCredentialsByOrganisation(request.OrganisationId)
         ' GetPayZoneCredentialsByOrganisation does not throw. When no row is found or the query
-        ' fails it returns Valid False with PayZoneUrl left Nothing, so building the Uri below
-        ' raises an exception instead.
+        ' fails it returns Valid False with the reason in Message, which fails the check here.
+        If Not payzoneCredentials.Valid Then Throw New ApplicationException(payzoneCredentials.Message)
         errorHandler.BuildLogString("Credentials found for organisation=" & payzoneCredentials.OrganisationName)
 
-        ' Resolve the target address of the url
+        ' The request goes to the scheme, host and port of the organisation's stored URL.
         Dim payzoneUri As New Uri(payzoneCredentials.PayZoneUrl)
-        ' Only the first address DNS returns is used. The request then goes to that IP with the
-        ' port from the stored URL, always over https whatever scheme the URL has, so the TLS name
-        ' seen by the server is the IP text, not the host name.
-        Dim serverIp As IPAddress = Dns.GetHostAddresses(payzoneUri.Host)(0)
 
         ' Serialize request
         errorHandler.BuildLogString("Serializing request to XML")
@@ -57,7 +53,7 @@ Public Class PayZoneClient
         errorHandler.BuildLogString("Sending the Payzone request")
 
 
-        Dim result As String = Await SendRequestAsync(serverIp, payzoneUri.Port, requestXml)
+        Dim result As String = Await SendRequestAsync(payzoneUri, payzoneCredentials, requestXml)
         errorHandler.BuildLogString("Request XML: " & requestXml)
         errorHandler.BuildLogString("Response data: " & result)
 
@@ -114,14 +110,14 @@ Public Class PayZoneClient
         Return result
     End Function
 
-    Private Async Function SendRequestAsync(serverIp As IPAddress, port As Integer, requestXml As String) As Task(Of String)
+    Private Async Function SendRequestAsync(payzoneUri As Uri, credentials As PayZoneCredentialsResponse, requestXml As String) As Task(Of String)
         Dim output As String
 
         ' Setting up the http client to the target address
-        Dim client As HttpClient = CreateClient("https://" & serverIp.ToString() & ":" & port & "/")
+        Dim client As HttpClient = CreateClient(payzoneUri.GetLeftPart(UriPartial.Authority) & "/")
 
-        ' Setup the basic authorization header
-        Dim authenticationString As String = CStr(Me.application("PayzoneUserName")) & ":" & CStr(Me.application("PayzonePassWord"))
+        ' Setup the basic authorization header with the organisation's credentials
+        Dim authenticationString As String = credentials.Username & ":" & credentials.Password
         ' ASCII encoding turns any non-ASCII character in the user name or password into '?'. For
         ' example, "user:pass" encodes to "dXNlcjpwYXNz".
         Dim base64EncodedAuthenticationString As String = Convert.ToBase64String(System.Text.ASCIIEncoding.ASCII.GetBytes(authenticationString))

@@ -435,12 +435,12 @@ Partial Public Class ParkMagicClient
             Dim location As XmlElement = req.CreateElement("location")
             Dim latitude As XmlElement = req.CreateElement("latitude")
 
-            latitude.InnerText = request.Latitude.ToString
+            latitude.InnerText = XmlConvert.ToString(request.Latitude)
             location.AppendChild(latitude)
 
             Dim longitude As XmlElement = req.CreateElement("longitude")
 
-            longitude.InnerText = request.Longitude.ToString
+            longitude.InnerText = XmlConvert.ToString(request.Longitude)
             location.AppendChild(longitude)
 
             rootNode.AppendChild(location)

@@ -53,6 +53,7 @@ Public Class VehicleCheck
     Private hhLocale As String
     Private tw As TextWriter
     Private logString As String = Nothing
+    Private Shared ReadOnly logFileLock As New Object
 #End Region
 
 #Region "Check Vehicle Status Web Method"
@@ -134,7 +135,7 @@ Public Class VehicleCheck
         getDataReq.attendantID = objRequest.Attendant
 
         ' here we query the cache obj 'wardenNames', which contains attendantID and name pairs. If it does not contain the attendantID, the name is fetched synchronously
-        Dim hashTable As Dictionary(Of Int32, String) = Application("wardenNames")
+        Dim hashTable As System.Collections.Concurrent.ConcurrentDictionary(Of Int32, String) = Application("wardenNames")
         Dim wardenName As String = ""
         Dim wardenReadFromCache As Boolean = False
         If Not hashTable.ContainsKey(objRequest.Attendant) Then
@@ -156,8 +157,9 @@ Public Class VehicleCheck
                     BuildLogString("HHQueryWS web service has returned data successfully", writeTimeStamp)
                     wardenName = getDataRes.attendantName
                     ' The name is added to the dictionary in Application state, so later requests
-                    ' for this attendant take the asynchronous branch.
-                    hashTable.Add(getDataReq.attendantID, wardenName)
+                    ' for this attendant take the asynchronous branch. A request that fetched it at
+                    ' the same time has already added it.
+                    hashTable.TryAdd(getDataReq.attendantID, wardenName)
                     BuildLogString("Warden: " & wardenName & " saved successfully.", writeTimeStamp)
 
                 Else
@@ -478,7 +480,7 @@ Public Class VehicleCheck
                     sqlParamListPerIdx.Add(AddSqlParameter("@nvZone", SqlDbType.NVarChar, permitResponse(idx).zone))
                     sqlParamListPerIdx.Add(AddSqlParameter("@decRenewalFees", SqlDbType.Decimal, permitResponse(idx).renewalFees))
                     sqlParamListPerIdx.Add(AddSqlParameter("@bitRenewable", SqlDbType.Bit, permitResponse(idx).renewable))
-                    sqlParamListPerIdx.Add(AddSqlParameter("@intGracePeriod", SqlDbType.Bit, permitResponse(idx).gracePeriod))
+                    sqlParamListPerIdx.Add(AddSqlParameter("@intGracePeriod", SqlDbType.Int, permitResponse(idx).gracePeriod))
                     idx += 1
                     sqlParamListPermit.Add(sqlParamListPerIdx)
                 End While
@@ -563,12 +565,14 @@ Public Class VehicleCheck
 LastCalledTask:
         ' writing log to file
         BuildLogString("----------------", False)
-        ' create a writer and open the file
-        tw = New StreamWriter(logFileName, True)
-        tw = TextWriter.Synchronized(tw)
-        tw.WriteLine(logString)
-        tw.Close()
-        tw = Nothing
+        ' create a writer and open the file, one request at a time
+        SyncLock logFileLock
+            tw = New StreamWriter(logFileName, True)
+            tw = TextWriter.Synchronized(tw)
+            tw.WriteLine(logString)
+            tw.Close()
+            tw = Nothing
+        End SyncLock
 
         Return objResponse
     End Function
@@ -598,16 +602,17 @@ LastCalledTask:
         sqlParamList(0) = New SqlParameter("@nvLocale", SqlDbType.NVarChar)
         sqlParamList(0).Value = hhLocale
 
-        Dim dataReader As SqlDataReader = SqlHelper.ExecuteReader(decisionLibraryConnString, "GTKT_SP_GetFailureMessage", sqlParamList)
+        Using dataReader As SqlDataReader = SqlHelper.ExecuteReader(decisionLibraryConnString, "GTKT_SP_GetFailureMessage", sqlParamList)
 
-        ' With no row for the locale, ActionToTake, SummaryInfo and DetailedInfo keep whatever
-        ' values objResponse already had.
-        If (dataReader.HasRows) Then
-            dataReader.Read()
-            objResponse.ActionToTake = dataReader.Item("ActionToTake")
-            objResponse.SummaryInfo = dataReader.Item("SummaryInfo")
-            objResponse.DetailedInfo = dataReader.Item("DetailedInfo")
-        End If
+            ' With no row for the locale, ActionToTake, SummaryInfo and DetailedInfo keep whatever
+            ' values objResponse already had.
+            If (dataReader.HasRows) Then
+                dataReader.Read()
+                objResponse.ActionToTake = dataReader.Item("ActionToTake")
+                objResponse.SummaryInfo = dataReader.Item("SummaryInfo")
+                objResponse.DetailedInfo = dataReader.Item("DetailedInfo")
+            End If
+        End Using
 
         objResponse.IssueTicket = False
         objResponse.ContraventionCode = contraCode

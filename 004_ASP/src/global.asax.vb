@@ -20,7 +20,7 @@ Public Class global_asax
         Application("serviceRevisionNumber") = serviceRevisionNumber
         Application("writeTimeStamp") = writeTimeStamp
         Application("decisionLibraryConnString") = decisionLibraryConnString
-        Application("wardenNames") = New Dictionary(Of Integer, String)
+        Application("wardenNames") = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, String)
 
         'Create the decision maker
         Dim DM As DecisionMaker = Nothing
