@@ -63,8 +63,8 @@ Module Helpers
         Return client.EndCheckVehicle(ar)
     End Function
 
-    Public Function Request(plate As String, Optional barcode As String = Nothing, Optional warden As String = "John Smith") As ParkingCheckRequest
-        Return New ParkingCheckRequest(plate, barcode, warden, 12, 1)
+    Public Function Request(plate As String, Optional barcode As String = Nothing, Optional warden As String = "John Smith", Optional organisation As Integer = 1) As ParkingCheckRequest
+        Return New ParkingCheckRequest(plate, barcode, warden, 12, organisation)
     End Function
 
     Public Function Value(row As List(Of SqlParameter), name As String) As Object

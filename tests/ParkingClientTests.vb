@@ -35,7 +35,7 @@ Public Class ParkingClientTests
         Assert.Equal(CStr(ResponseCode.NOT_FOUND), CheckWith("PAY_ZONE", Request("UNKNOWN")).response_code)
 
         ' The organisation's stored address (plain http) and credentials are used, not the settings'.
-        Dim stored = CheckWith("PAY_ZONE", New ParkingCheckRequest("PZ123", Nothing, "John Smith", 12, 2), Sub(app) app("PayzonePassWord") = "wrong")
+        Dim stored = CheckWith("PAY_ZONE", Request("PZ123", organisation:=2), Sub(app) app("PayzonePassWord") = "wrong")
         Assert.Equal(CStr(ResponseCode.OK), stored.response_code)
 
         Dim otherCode = CheckWith("PAY_ZONE", Request("PZ123"), Sub(app) app("PayzoneClientId") = "9999")
