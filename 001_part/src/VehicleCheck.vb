@@ -137,14 +137,13 @@ Public Class VehicleCheck
         ' here we query the cache obj 'wardenNames', which contains attendantID and name pairs. If it does not contain the attendantID, the name is fetched synchronously
         Dim hashTable As System.Collections.Concurrent.ConcurrentDictionary(Of Int32, String) = Application("wardenNames")
         Dim wardenName As String = ""
-        Dim wardenReadFromCache As Boolean = False
+        Dim wardenReadSynchronously As Boolean = False
         If Not hashTable.ContainsKey(objRequest.Attendant) Then
 
             BuildLogString("Invoking the HHQueryWS web service synchronously to get Warden Name", writeTimeStamp)
-            ' This flag is True on the path where the name was not cached and the call ran
-            ' synchronously. The HHQuery step below relies on it to skip EndgetDataForHandheld,
-            ' since no asynchronous call was begun.
-            wardenReadFromCache = True
+            ' The HHQuery step below skips EndgetDataForHandheld on this path, since no
+            ' asynchronous call was begun.
+            wardenReadSynchronously = True
 
             asyncRsltQD = Nothing
             getDataProxy = New HHQuery.HHQueryWS
@@ -391,7 +390,7 @@ Public Class VehicleCheck
                 ' failure is raised. getDataRes then remains the instance created before the call,
                 ' so the location fields sent to the decision module become DBNull unless its
                 ' statusMessage is "Success".
-                If wardenReadFromCache = False And isCompletedQD = True Then
+                If wardenReadSynchronously = False And isCompletedQD = True Then
 
                     getDataRes = getDataProxy.EndgetDataForHandheld(asyncRsltQD)
                     If getDataRes IsNot Nothing AndAlso getDataRes.statusMessage = "Success" Then
