@@ -168,7 +168,7 @@ Public Class PayZoneClient
         ' ResponseCode is a String, so it is converted to a number for this test: "0" and "00"
         ' both count as success, and non-numeric text throws InvalidCastException.
         If response.header.ResponseCode = 0 Then
-            resp.response_code = 0
+            resp.response_code = ResponseCode.OK
             'Build the response data
             resp.responseList = New List(Of List(Of SqlParameter))()
             Dim data As List(Of SqlParameter) = New List(Of SqlParameter)
@@ -185,12 +185,12 @@ Public Class PayZoneClient
             resp.responseList.Add(data)
             errorHandler.BuildLogString("Payzone API returned data for '" & response.body.parktag.NumberPlate & "'")
         ElseIf response.header.ResponseCode = 312 Or response.header.ResponseCode = 316 Then
-            resp.response_code = 1
+            resp.response_code = ResponseCode.NOT_FOUND
             resp.response_message = response.header.errorMessage
             errorHandler.BuildLogString("Payzone API: No payment found.")
         Else
-            ' Any other code, including unknown ones, maps to response_code 2.
-            resp.response_code = 2
+            ' Any other code, including unknown ones, maps to EXCEPTION.
+            resp.response_code = ResponseCode.EXCEPTION
             resp.response_message = response.header.errorMessage
             errorHandler.BuildLogString("Error invoking the Payzone API: Status " & response.header.errorMessage)
         End If

@@ -133,9 +133,9 @@ Public Class ParkingPaymentResponse
         ' Starts as Nothing, not an empty list, so readers must check for Nothing before looping.
         responseList = Nothing
         response_message = ""
-        ' response_code is a String, so the integer 2 is converted and the default code is "2"
-        ' until a check sets it.
-        response_code = 2
+        ' response_code is a String, so EXCEPTION is converted and the default code is "2" until a
+        ' check sets it.
+        response_code = ResponseCode.EXCEPTION
     End Sub
 
 End Class

@@ -351,20 +351,20 @@ Public Class VehicleCheck
             'Start Calling Parking Web Service
             If Application.Item("parkingClientType") <> "NONE" Then
                 Try
-                    ' Parking codes are 0 virtual permits found, later passed on as payments, 1
-                    ' none found, and 2 an error carrying response_message. A Nothing response
-                    ' also counts as an error.
+                    ' Parking codes are OK virtual permits found, later passed on as payments,
+                    ' NOT_FOUND none found, and EXCEPTION an error carrying response_message. A
+                    ' Nothing response also counts as an error.
                     If isCompletedParkingSystem = True Then
                         parkingRes = Me.parkingSystem.EndCheckVehicle(asyncRsltParkingSystem)
                         If parkingRes Is Nothing Then
                             BuildLogString("Null response error from Parking web service.", writeTimeStamp)
                             ProcessError("Parking System")
                         Else
-                            If parkingRes.response_code = 0 Then
+                            If parkingRes.response_code = ResponseCode.OK Then
                                 BuildLogString("Parking client found virtual permits, sending to decision making module", writeTimeStamp)
-                            ElseIf parkingRes.response_code = 1 Then
+                            ElseIf parkingRes.response_code = ResponseCode.NOT_FOUND Then
                                 BuildLogString("Parking client found  did not find virtual permits", writeTimeStamp)
-                            ElseIf parkingRes.response_code = 2 Then
+                            ElseIf parkingRes.response_code = ResponseCode.EXCEPTION Then
                                 BuildLogString("Error calling the Parking web service: " & parkingRes.response_message, writeTimeStamp)
                                 ProcessError("Parking System")
                             End If
@@ -507,8 +507,8 @@ Public Class VehicleCheck
             End If
 
             ' getting parking information to decision system
-            If Not (parkingRes Is Nothing) AndAlso parkingRes.response_code = 0 Then
-                ' Payments are passed only when parking returned code 0. Otherwise WsPayments gets
+            If Not (parkingRes Is Nothing) AndAlso parkingRes.response_code = ResponseCode.OK Then
+                ' Payments are passed only when parking returned OK. Otherwise WsPayments gets
                 ' the empty list created above.
                 sqlParamListParkingPayment = parkingRes.responseList
             End If
