@@ -70,10 +70,7 @@ Public Class ResultNode
 
     Private Function GetResult(context As DecisionMaker, params As List(Of SqlParameter)) As DecisionResult
 
-        Dim [paramArray](params.Count - 1) As SqlParameter
-        [paramArray] = params.ToArray
-
-        Using reader As SqlDataReader = Global.DecisionLibrary.gTicket.DAL.SqlHelper.ExecuteReader(context.ConnectionString, m_StoredProcedureName, [paramArray])
+        Using reader As SqlDataReader = Global.DecisionLibrary.gTicket.DAL.SqlHelper.ExecuteReader(context.ConnectionString, m_StoredProcedureName, params.ToArray)
 
             Dim fieldName As String
             Dim observedParam As SqlParameter

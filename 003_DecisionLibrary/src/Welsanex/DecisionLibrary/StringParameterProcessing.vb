@@ -67,7 +67,7 @@ Public Class StringParameterProcessing
 
             ' {vbCrLf} inserts a line break.
             If lookup.ContainsKey("VBCRLF") Then
-                obj(lookup("VBCRLF").index) = vbCrLf.ToString
+                obj(lookup("VBCRLF").index) = vbCrLf
             End If
 
             ' Any locale other than Nothing or "en" is formatted with ar-AE culture.
