@@ -36,7 +36,7 @@ http {
     scgi_temp_path $run/tmp/scgi;
     server {
         listen 127.0.0.1:8080;
-        root $root/001_part/src;
+        root $root/src/App;
 $(fastcgi 9001)
     }
     server {
@@ -70,7 +70,7 @@ trap 'exit 0' INT TERM
 dotnet "$run/sqlserver/SqlServerStub.dll" "$root/stubs/sqlserver/procedures.json" > "$run/sqlserver.log" 2>&1 & pids+=($!)
 (cd "$root/stubs/web" && exec fastcgi-mono-server4 /applications=/:. /socket=tcp:127.0.0.1:9002) > "$run/stubs-web.log" 2>&1 & pids+=($!)
 # The site's log file (logFileName) is relative to this folder.
-(cd "$root/001_part/src" && exec fastcgi-mono-server4 /applications=/:. /socket=tcp:127.0.0.1:9001) > "$run/site.log" 2>&1 & pids+=($!)
+(cd "$root/src/App" && exec fastcgi-mono-server4 /applications=/:. /socket=tcp:127.0.0.1:9001) > "$run/site.log" 2>&1 & pids+=($!)
 nginx -c "$run/nginx.conf" & pids+=($!)
 echo "Back end: http://127.0.0.1:8080/VehicleCheck.asmx (stand-ins on 8081, 8443 and 1433). Ctrl+C stops it."
 wait

@@ -3,7 +3,7 @@
 # runs the tests against them, then stops them.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
-web=$root/001_part/src
+web=$root/src/App
 bash "$root/scripts/install.sh"
 mkdir -p "$root/.run"
 

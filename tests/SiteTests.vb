@@ -110,7 +110,7 @@ Public Class SiteTests
     <Fact>
     Public Sub ApplicationStartArchivesAFullLogAndWritesItsFirstLine()
         CheckVehicle("PERMIT1")
-        Dim webRoot = Path.Combine(RepositoryRoot(), "001_part", "src")
+        Dim webRoot = Path.Combine(RepositoryRoot(), "src", "App")
 
         Dim archived = Directory.GetFiles(webRoot, "Archived_*VehicleCheck.log").Single()
         Assert.True(New FileInfo(archived).Length >= 8 * 1048576)
